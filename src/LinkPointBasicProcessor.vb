@@ -434,11 +434,12 @@ Public Class LinkPointBasicProcessor
 
         'Post data
         Try
-            Dim newStream As System.IO.Stream = httpWebRequest1.GetRequestStream
-            newStream.Write(PostBytes, 0, PostBytes.Length)
-            ' The request stream is closed before GetResponse is called, so the body is
-            ' complete when the response is requested.
-            newStream.Close()
+            Using newStream As System.IO.Stream = httpWebRequest1.GetRequestStream
+                newStream.Write(PostBytes, 0, PostBytes.Length)
+                ' The request stream is closed before GetResponse is called, so the body is
+                ' complete when the response is requested. Using closes it when Write fails.
+                newStream.Close()
+            End Using
         Catch ex As Exception
             Throw New ArgumentException("Error Posting Data: " & ex.Message & " " & ex.Source & " " & ex.StackTrace)
         Finally
@@ -456,6 +457,9 @@ Public Class LinkPointBasicProcessor
             myStreamReader.Close()
         Catch ex As Exception
             Throw New ArgumentException("Stream Reader Error: " & ex.Message & " " & ex.Source)
+        Finally
+            If myStreamReader IsNot Nothing Then myStreamReader.Close()
+            If myWebResponse IsNot Nothing Then myWebResponse.Close()
         End Try
         HttpContext.Current.Trace.Write("Results From HTML Read", returnString)
         Return returnString
