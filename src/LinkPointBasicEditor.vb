@@ -17,7 +17,7 @@ Public Class LinkPointBasicEditor
 
 #Region " Private members "
     Private WithEvents _Username As TextBox
-    Private WithEvents _Password As TextBox
+    Private WithEvents _Referrer As TextBox
     Private WithEvents _Mode As DropDownList
     Public Event SettingsSaved As Interfaces.ITorriTraPluginEditor.SettingsSavedEventHandler Implements Interfaces.ITorriTraPluginEditor.SettingsSaved
     Private WithEvents _TestURL As TextBox
@@ -27,7 +27,7 @@ Public Class LinkPointBasicEditor
     Private WithEvents _CancelButton As Button
     Public Event SettingsCanceled As Interfaces.ITorriTraPluginEditor.SettingsCanceledEventHandler Implements Interfaces.ITorriTraPluginEditor.SettingsCanceled
     Private _UsernameLabel As Label
-    Private _PasswordLabel As Label
+    Private _ReferrerLabel As Label
     Private _ModeLabel As Label
     Private _TestURLLabel As Label
     Private _LiveURLLabel As Label
@@ -76,11 +76,11 @@ Public Class LinkPointBasicEditor
     Public Property PasswordLabel() As String
         Get
             EnsureChildControls()
-            Return _PasswordLabel.Text
+            Return _ReferrerLabel.Text
         End Get
         Set(ByVal Value As String)
             EnsureChildControls()
-            _PasswordLabel.Text = Value
+            _ReferrerLabel.Text = Value
         End Set
     End Property
 
@@ -228,17 +228,15 @@ Public Class LinkPointBasicEditor
                     End If
                     If curSettings.Contains("Referrer") Then
                         If curSettings.Item("Referrer") IsNot Nothing Then
-                            ' The "Referrer" setting is edited through _Password, which is
-                            ' labelled Referrer URL.
-                            _Password.Text = CType(curSettings.Item("Referrer"), String)
+                            _Referrer.Text = CType(curSettings.Item("Referrer"), String)
                         End If
                     End If
 
                     ' set default for referrer
-                    If _Password.Text.Trim.Length < 1 Then
+                    If _Referrer.Text.Trim.Length < 1 Then
                         ' A value made only of spaces counts as blank and is replaced, so this
                         ' branch never leaves an empty referrer.
-                        _Password.Text = "http://10.0.0.1/LinkPoint.htm"
+                        _Referrer.Text = "http://10.0.0.1/LinkPoint.htm"
                     End If
 
                     If curSettings.Contains("Mode") Then
@@ -301,7 +299,7 @@ Public Class LinkPointBasicEditor
             With _ConfigurationProvider
                 Try
                     .SaveSetting(Me.ComponentID, "Username", _Username.Text)
-                    .SaveSetting(Me.ComponentID, "Referrer", _Password.Text)
+                    .SaveSetting(Me.ComponentID, "Referrer", _Referrer.Text)
                     ' The mode is stored as the item value, "0" for test or "1" for live, not
                     ' as the display text.
                     .SaveSetting(Me.ComponentID, "Mode", _Mode.SelectedValue)
@@ -361,13 +359,13 @@ Public Class LinkPointBasicEditor
         output.AddAttribute(HtmlTextWriterAttribute.Align, "right")
         output.AddAttribute(HtmlTextWriterAttribute.Valign, "top")
         output.RenderBeginTag(HtmlTextWriterTag.Td)
-        _PasswordLabel.RenderControl(output)
+        _ReferrerLabel.RenderControl(output)
         output.RenderEndTag()
 
         output.AddAttribute(HtmlTextWriterAttribute.Align, "left")
         output.AddAttribute(HtmlTextWriterAttribute.Valign, "top")
         output.RenderBeginTag(HtmlTextWriterTag.Td)
-        _Password.RenderControl(output)
+        _Referrer.RenderControl(output)
         output.RenderEndTag()
         output.RenderEndTag()
 
@@ -444,10 +442,10 @@ Public Class LinkPointBasicEditor
         _UsernameLabel.CssClass = "FormLabel"
         _UsernameLabel.Text = "Store Name"
 
-        ' Password label
-        _PasswordLabel = New Label
-        _PasswordLabel.CssClass = "FormLabel"
-        _PasswordLabel.Text = "Referrer URL"
+        ' Referrer label
+        _ReferrerLabel = New Label
+        _ReferrerLabel.CssClass = "FormLabel"
+        _ReferrerLabel.Text = "Referrer URL"
 
         ' Mode label
         _ModeLabel = New Label
@@ -471,13 +469,13 @@ Public Class LinkPointBasicEditor
         ' postback. Renaming an ID changes which form field is read.
         _Username.ID = "Username"
 
-        ' Password textbox
-        _Password = New TextBox
-        _Password.CssClass = "FormInput"
+        ' Referrer textbox
+        _Referrer = New TextBox
+        _Referrer.CssClass = "FormInput"
         ' This initial referrer is what shows when Populate finds no stored settings. When
         ' settings exist but the referrer is blank, Populate uses its own default instead.
-        _Password.Text = "http://10.0.0.1/linkpoint.htm"
-        _Password.ID = "Password"
+        _Referrer.Text = "http://10.0.0.1/linkpoint.htm"
+        _Referrer.ID = "Password"
 
         ' Mode combobox
         _Mode = New DropDownList
@@ -511,10 +509,10 @@ Public Class LinkPointBasicEditor
         ' The order of adding does not affect the layout, since Render places each control
         ' itself.
         Me.Controls.Add(_UsernameLabel)
-        Me.Controls.Add(_PasswordLabel)
+        Me.Controls.Add(_ReferrerLabel)
         Me.Controls.Add(_ModeLabel)
         Me.Controls.Add(_Username)
-        Me.Controls.Add(_Password)
+        Me.Controls.Add(_Referrer)
         Me.Controls.Add(_Mode)
         Me.Controls.Add(_SaveButton)
         Me.Controls.Add(_CancelButton)
