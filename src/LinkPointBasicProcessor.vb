@@ -477,16 +477,16 @@ Public Class LinkPointBasicProcessor
         Dim c() As Char = code.ToCharArray
         Select Case values.Status
             Case "Y", "D"
-                Dim commaCount As Integer = 0
-                Dim temp As String = ""
+                Dim colonCount As Integer = 0
+                Dim approvalAndReference As String = ""
                 For i As Integer = 0 To c.Length - 1
-                    ' Characters after the first colon build temp, and characters after the
-                    ' second colon build AVSCodes. Everything after the third colon is
+                    ' Characters after the first colon build approvalAndReference, and characters
+                    ' after the second colon build AVSCodes. Everything after the third colon is
                     ' ignored.
-                    Select Case commaCount
+                    Select Case colonCount
                         Case 1
                             If CType(c(i), String) <> ":" Then
-                                temp &= CType(c(i), String)
+                                approvalAndReference &= CType(c(i), String)
                             End If
                         Case 2
                             If CType(c(i), String) <> ":" Then
@@ -494,18 +494,18 @@ Public Class LinkPointBasicProcessor
                             End If
                     End Select
                     If CType(c(i), String) = ":" Then
-                        commaCount += 1
+                        colonCount += 1
                     End If
                 Next
                 If values.Status = "Y" Then
                     ' The approval number is only set with at least 6 characters, and the
-                    ' reference number only with at least 16. A shorter temp leaves these
-                    ' fields as "".
-                    If temp.Length >= 6 Then
-                        values.ApprovalNumber = temp.Substring(0, 6)
+                    ' reference number only with at least 16. A shorter approvalAndReference
+                    ' leaves these fields as "".
+                    If approvalAndReference.Length >= 6 Then
+                        values.ApprovalNumber = approvalAndReference.Substring(0, 6)
                     End If
-                    If temp.Length >= 16 Then
-                        values.ReferenceNumber = temp.Substring(6, 10)
+                    If approvalAndReference.Length >= 16 Then
+                        values.ReferenceNumber = approvalAndReference.Substring(6, 10)
                     End If
                 End If
             ' A referral sets only Status, so the approval, reference and AVS fields stay "".
