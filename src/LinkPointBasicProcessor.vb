@@ -258,16 +258,14 @@ Public Class LinkPointBasicProcessor
             sbInput.Append(HttpContext.Current.Server.UrlEncode(HttpContext.Current.Request.UserHostAddress))
 
 
-            Dim sInput As String = ""
-            sInput = sbInput.ToString
+            Dim sInput As String = sbInput.ToString
 
             HttpContext.Current.Trace.Write("LinkPT:URL:" & url)
             HttpContext.Current.Trace.Write("LinkPT:PostData:" & MaskPostData(sInput))
 
-            Dim output As String = ""
             ' A bad or empty URL makes ReadHtmlPagePost throw. The Catch below turns that into
             ' a False result.
-            output = ReadHtmlPagePost(url, sInput, config.referrer)
+            Dim output As String = ReadHtmlPagePost(url, sInput, config.referrer)
 
             ' The response is traced unmasked.
             HttpContext.Current.Trace.Write("LinkPT:Response:" & output)
@@ -380,12 +378,12 @@ Public Class LinkPointBasicProcessor
                     If InStr(sTagHTML.ToLower, "name=" & """" & tagID.ToLower & """") <> 0 Then
                         Dim nValuePosition As Integer = sTagHTML.ToLower.IndexOf("value=" & """")
                         If nValuePosition >= 0 Then
-                            Dim vcArray() As Char = sTagHTML.ToCharArray(0, sTagHTML.Length)
+                            Dim vcArray() As Char = sTagHTML.ToCharArray
                             ' Adding 7 skips the seven characters of value=". Reading stops at
                             ' the next double quote or at the end of the fragment.
                             For nIndex As Integer = nValuePosition + 7 To vcArray.Length - 1
-                                If CType(vcArray(nIndex), String) = """" Then Exit For
-                                result &= CType(vcArray(nIndex), String)
+                                If vcArray(nIndex) = """"c Then Exit For
+                                result &= vcArray(nIndex)
                             Next
                         End If
                     End If
@@ -442,8 +440,6 @@ Public Class LinkPointBasicProcessor
             End Using
         Catch ex As Exception
             Throw New ArgumentException("Error Posting Data: " & ex.Message & " " & ex.Source & " " & ex.StackTrace)
-        Finally
-
         End Try
 
         'Process Response
@@ -453,7 +449,7 @@ Public Class LinkPointBasicProcessor
         Try
             myWebResponse = CType(httpWebRequest1.GetResponse, System.Net.HttpWebResponse)
             myStreamReader = New System.IO.StreamReader(myWebResponse.GetResponseStream, System.Text.Encoding.Default, True)
-            returnString &= myStreamReader.ReadToEnd
+            returnString = myStreamReader.ReadToEnd
             myStreamReader.Close()
         Catch ex As Exception
             Throw New ArgumentException("Stream Reader Error: " & ex.Message & " " & ex.Source)
@@ -485,15 +481,15 @@ Public Class LinkPointBasicProcessor
                     ' ignored.
                     Select Case colonCount
                         Case 1
-                            If CType(c(i), String) <> ":" Then
-                                approvalAndReference &= CType(c(i), String)
+                            If c(i) <> ":"c Then
+                                approvalAndReference &= c(i)
                             End If
                         Case 2
-                            If CType(c(i), String) <> ":" Then
-                                values.AVSCodes &= CType(c(i), String)
+                            If c(i) <> ":"c Then
+                                values.AVSCodes &= c(i)
                             End If
                     End Select
-                    If CType(c(i), String) = ":" Then
+                    If c(i) = ":"c Then
                         colonCount += 1
                     End If
                 Next
